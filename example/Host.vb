@@ -68,7 +68,7 @@ Public Module Host
     ''' <summary>Writes the public properties of an object, nested objects and lists indented.</summary>
     Private Sub ListProperties(output As TextWriter, obj As Object, indent As String)
         For Each p In obj.GetType().GetProperties()
-            ' An ObjectId is shown where it is used, and a geo's matrix is not shown.
+            ' An object's own ObjectId is the handle in its heading; a geo's matrix is not shown.
             If p.DeclaringType Is GetType(DBObject) OrElse p.GetIndexParameters().Length > 0 OrElse p.PropertyType Is GetType(Matrix3d) Then Continue For
             ListValue(output, p.Name, p.GetValue(obj), indent)
         Next
