@@ -38,11 +38,13 @@ Namespace Autodesk.Aec.DatabaseServices
         End Function
 
         Public Function Has(name As String, tr As Transaction) As Boolean
-            Return db.Objects.Exists(Function(o) Key(name).Equals(o.Owner))
+            Dim recordKey = Key(name)
+            Return db.Objects.Exists(Function(o) recordKey.Equals(o.Owner))
         End Function
 
         Public Function GetAt(name As String) As ObjectId
-            Return db.Objects.Find(Function(o) Key(name).Equals(o.Owner)).ObjectId
+            Dim recordKey = Key(name)
+            Return db.Objects.Find(Function(o) recordKey.Equals(o.Owner)).ObjectId
         End Function
 
         Public Sub AddNewRecord(name As String, obj As DBObject)

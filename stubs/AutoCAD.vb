@@ -122,7 +122,8 @@ Namespace Autodesk.AutoCAD.EditorInput
                 output.Write(options.Message)
                 Dim line = input.ReadLine()
                 If String.IsNullOrWhiteSpace(line) Then Return New PromptEntityResult(PromptStatus.Cancel, ObjectId.Null)
-                Dim picked = db.Objects.Find(Function(o) o.HandleText = line.Trim().ToUpperInvariant())
+                Dim handle = line.Trim().ToUpperInvariant()
+                Dim picked = db.Objects.Find(Function(o) o.HandleText = handle)
                 If picked IsNot Nothing AndAlso options.Allowed.Exists(
                     Function(a) If(a.ExactMatch, picked.GetType() Is a.Type, a.Type.IsInstanceOfType(picked))) Then
                     Return New PromptEntityResult(PromptStatus.OK, picked.ObjectId)
