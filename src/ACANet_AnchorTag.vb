@@ -82,8 +82,8 @@ Public Class ACANet_AnchorTag
                 tr.Commit()
 
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
-                ' A runtime exception discards every change made here, including the new location,
-                ' and no message is printed.
+                ' A runtime exception discards every change made here, including the new location.
+                ed.WriteMessage("error in AddAnchorExtendedTagToEnt: " + ex.ToString() + vbCrLf)
                 tr.Abort()
             End Try
         End Using

@@ -53,6 +53,10 @@ Public Class ACANet_ScheduleTableStyle
                 createColumn("ACADoorObjects", "ACAManualProp")
             Dim columnManualPropId As Integer = _
                 tableStyle.Columns.Add(columnManualProp)
+            If columnWidth Is Nothing OrElse columnHeight Is Nothing OrElse columnManualProp Is Nothing Then
+                ed.WriteMessage("error - cannot create the columns of the schedule table style: " + styleName + vbCrLf)
+                Return
+            End If
 
             'Add a header node called "ACA Table" with 2 child nodes, 
             'each of which has a child node.

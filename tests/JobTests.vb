@@ -50,7 +50,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub StyleCommandNeedsThePropertySetDefinition()
-        Assert.Contains("cannot find property set definition: ACADoorObjects", Run("AcaCreateScheduleTableStyle"))
+        Dim output = Run("AcaCreateScheduleTableStyle")
+
+        Assert.Contains("cannot find property set definition: ACADoorObjects", output)
+        Assert.Contains("error - cannot create the columns of the schedule table style: ACAScheduleTableStyle", output)
+        Assert.DoesNotContain("Error:", output)
+        Assert.Empty(Drawn(Of ScheduleTableStyle)())
     End Sub
 
     <Fact>
