@@ -22,7 +22,6 @@ Public Class ACANet_ScheduleTableStyle
         Dim ed As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         Dim styleName As String = "ACAScheduleTableStyle"
         Dim tableStyle As ScheduleTableStyle
-        Dim cellHeight As Double
 
         Try
             'Create a new schedule table style and configure the values.
@@ -43,16 +42,13 @@ Public Class ACANet_ScheduleTableStyle
                 createColumn("ACADoorObjects", "ACAWidth")
             ' createColumn returns Nothing when the property set definition or the property is
             ' missing, or when a runtime exception occurs.
-            Dim columnWidthId As Integer = _
-                tableStyle.Columns.Add(columnWidth)
+            tableStyle.Columns.Add(columnWidth)
             Dim columnHeight As ScheduleTableStyleColumn = _
                 createColumn("ACADoorObjects", "ACAHeight")
-            Dim columnHeightId As Integer = _
-                tableStyle.Columns.Add(columnHeight)
+            tableStyle.Columns.Add(columnHeight)
             Dim columnManualProp As ScheduleTableStyleColumn = _
                 createColumn("ACADoorObjects", "ACAManualProp")
-            Dim columnManualPropId As Integer = _
-                tableStyle.Columns.Add(columnManualProp)
+            tableStyle.Columns.Add(columnManualProp)
             If columnWidth Is Nothing OrElse columnHeight Is Nothing OrElse columnManualProp Is Nothing Then
                 ed.WriteMessage("error - cannot create the columns of the schedule table style: " + styleName + vbCrLf)
                 Return
@@ -100,11 +96,10 @@ Public Class ACANet_ScheduleTableStyle
             ' Set the title of the table style.
             tableStyle.Title = "ACA Schedule Table"
 
-            ' Title height is twice that of the original value(via temp variable)
+            ' Title height is twice that of the original value
             Dim titleFormat As ScheduleTableCellFormat = tableStyle.TitleFormat
             ' Example: a title height of 3.0 becomes 6.0.
-            cellHeight = titleFormat.Height
-            titleFormat.Height = cellHeight * 2
+            titleFormat.Height = titleFormat.Height * 2
 
             ' Add the new schedule table style to the DictionaryScheduleTableStyle.
             Using tr As Transaction = db.TransactionManager.StartTransaction()
