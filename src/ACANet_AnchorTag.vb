@@ -56,16 +56,14 @@ Public Class ACANet_AnchorTag
 
         Using tr As Transaction = db.TransactionManager.StartTransaction()
             Try
-                Dim obj As Object = tr.GetObject(geoId, OpenMode.ForRead)
-                Dim geoEnt As Autodesk.Aec.DatabaseServices.Geo = DirectCast(obj, Autodesk.Aec.DatabaseServices.Geo)
+                Dim geoEnt As Autodesk.Aec.DatabaseServices.Geo = _
+                    DirectCast(tr.GetObject(geoId, OpenMode.ForRead), Autodesk.Aec.DatabaseServices.Geo)
 
                 Dim matrix As Matrix3d = geoEnt.Ecs
 
                 ' Opened for write because the tag's location and anchor are changed.
-                obj = tr.GetObject(tagId, OpenMode.ForWrite)
-
                 Dim tag As Autodesk.Aec.DatabaseServices.MultiViewBlockReference = _
-                    DirectCast(obj, Autodesk.Aec.DatabaseServices.MultiViewBlockReference)
+                    DirectCast(tr.GetObject(tagId, OpenMode.ForWrite), Autodesk.Aec.DatabaseServices.MultiViewBlockReference)
                 ' The inverse of the geo's Ecs maps the picked point into the geo's own frame. For
                 ' example, an Ecs that only moves the origin to (100,0,0) turns a pick at
                 ' (110,5,0) into (10,5,0).
